@@ -96,7 +96,7 @@ Module PRITEVIK_CloseC_Module
                                 processes = System.Diagnostics.Process.GetProcessesByName(ProcName)
                             End If
                             If InStr(cmdLine, "/n") Then System.Console.WriteLine(Chr(9) & "Process ID" & Chr(9) & Chr(9) & "Image Name") _
-                            Else : System.Console.WriteLine(Chr(9) & "Process ID" & Chr(9) & Chr(9) & "Title")
+                            Else System.Console.WriteLine(Chr(9) & "Process ID" & Chr(9) & Chr(9) & "Title")
                             Dim strPList As String
                             Dim strPID As String
                             Dim lngPID As Long
@@ -250,7 +250,7 @@ Module PRITEVIK_CloseC_Module
         iLen = Len(cmdLine)
         ii = InStr(cmdLine, CType(Chr(34), String))
         If ii > 0 Then
-            FullPath = Mid(cmdLine, ii)
+            FullPath = Mid(cmdLine, ii + 1)
             Dim iii As Short = InStr(FullPath, CType(Chr(34), String))
             If iii > 0 Then FullPath = Mid(FullPath, 1, iii - 1)
         End If
