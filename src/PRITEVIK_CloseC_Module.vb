@@ -186,7 +186,7 @@ Module PRITEVIK_CloseC_Module
             Dim cPID As Short
             For Each proc In processes
                 cPID = cPID + 1
-                System.Console.WriteLine(proc.Handle)
+                System.Console.WriteLine(proc.Id)
             Next
             If cPID = 0 Then
                 System.Console.WriteLine(Chr(9) & "No processes matching " & pIDName & " found.")
@@ -199,8 +199,8 @@ Module PRITEVIK_CloseC_Module
                 For Each proc In processes
                     System.Console.WriteLine("Attempting to close Process..." & pIDName)
                     ' /k chooses Kill; otherwise CloseMainWindow asks the process to close through
-                    ' its main window.
-                    If KillProcess = True Then proc.Kill() Else : proc.CloseMainWindow()
+                    ' its main window, and one with no main window is left running and not waited for.
+                    If KillProcess = True Then proc.Kill() Else : If Not proc.CloseMainWindow() Then System.Console.WriteLine(Chr(9) & "Error: " & pIDName & " has no main window to close; use /k to kill it.") : Continue For
 
                     ' WaitForExit has no timeout, so this returns only once the process has
                     ' exited.
@@ -221,7 +221,7 @@ Module PRITEVIK_CloseC_Module
             Dim proc As Process
             proc = System.Diagnostics.Process.GetProcessById(intPid)
             System.Console.WriteLine("Attempting to close Process..." & pIDName)
-            If KillProcess = True Then proc.Kill() Else : proc.CloseMainWindow()
+            If KillProcess = True Then proc.Kill() Else : If Not proc.CloseMainWindow() Then System.Console.WriteLine(Chr(9) & "Error: " & pIDName & " has no main window to close; use /k to kill it.") : Exit Function
             proc.WaitForExit()
             System.Console.WriteLine(Chr(9) & "..." & pIDName & " successfully closed.")
         Catch ex As Exception
@@ -231,10 +231,11 @@ Module PRITEVIK_CloseC_Module
     Function ClosePIDA(ByVal PIDName As String)
         Try
             processes = System.Diagnostics.Process.GetProcessesByName(PIDName)
-            ' Every match is closed in turn, each waiting for exit; no match prints nothing.
+            ' Every match is closed in turn, each waiting for exit, and one with no main window is
+            ' skipped; no match prints nothing.
             For Each proc In processes
                 System.Console.WriteLine("Attempting to close Process..." & PIDName)
-                If KillProcess = True Then proc.Kill() Else : proc.CloseMainWindow()
+                If KillProcess = True Then proc.Kill() Else : If Not proc.CloseMainWindow() Then System.Console.WriteLine(Chr(9) & "Error: " & PIDName & " has no main window to close; use /k to kill it.") : Continue For
                 proc.WaitForExit()
                 System.Console.WriteLine(Chr(9) & "..." & PIDName & " successfully closed.")
             Next
