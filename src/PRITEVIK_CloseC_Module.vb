@@ -56,7 +56,7 @@ Module PRITEVIK_CloseC_Module
                 End If
                 System.Console.WriteLine(Chr(9) & "Attempting to open:")
                 System.Console.WriteLine(FullPath)
-                FullPath = Replace(FullPath, CType(Chr(34), String), "")
+                FullPath = Replace(FullPath, Chr(34), "")
                 Try
                     Dim appRunning As New System.Diagnostics.Process()
                     Dim exName As String
@@ -120,10 +120,10 @@ Module PRITEVIK_CloseC_Module
                                     If InStr(cmdLine, "/n ") Then
                                         strPList = strPList & proc.Id.ToString & " " & strTest & "/r"
                                     Else
-                                        strPList = strPList & proc.Id.ToString & " " & proc.MainWindowTitle.ToString & "/r"
+                                        strPList = strPList & proc.Id.ToString & " " & proc.MainWindowTitle & "/r"
                                     End If
                                 Catch ex As Exception
-                                    strPList = strPList & proc.Id.ToString & " " & proc.MainWindowTitle.ToString & "/r"
+                                    strPList = strPList & proc.Id.ToString & " " & proc.MainWindowTitle & "/r"
                                 End Try
                                 strPID = strPID & proc.Id.ToString & "/r"
                                 lngPID = proc.Id
@@ -249,10 +249,10 @@ Module PRITEVIK_CloseC_Module
         cmdLine = Command()
         Dim iLen, ii As Short
         iLen = Len(cmdLine)
-        ii = InStr(cmdLine, CType(Chr(34), String))
+        ii = InStr(cmdLine, Chr(34))
         If ii > 0 Then
             FullPath = Mid(cmdLine, ii + 1)
-            Dim iii As Short = InStr(FullPath, CType(Chr(34), String))
+            Dim iii As Short = InStr(FullPath, Chr(34))
             If iii > 0 Then FullPath = Mid(FullPath, 1, iii - 1)
         End If
         If cmdLine <> "" Then
